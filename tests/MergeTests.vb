@@ -1,0 +1,161 @@
+''' <summary>
+''' Each test copies sample decks into a new folder, runs the built program there as its users do
+''' (mono ValneRio.exe, MONO_IOMAP=all, with a registry of its own) and reads what it left with the
+''' stand-in for PowerPoint. The order in which the decks are found is not known, so no test relies
+''' on it.
+''' </summary>
+Public Class MergeTests
+    Implements IDisposable
+
+    Private ReadOnly Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "valnerio-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly Home As String = Folder & "-home"
+
+    Public Sub New()
+        IO.Directory.CreateDirectory(Folder)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        IO.Directory.Delete(Folder, True)
+        If IO.Directory.Exists(Home) Then IO.Directory.Delete(Home, True)
+    End Sub
+
+    <Fact>
+    Sub MergesEveryDeckOfTheFolder()
+        AddDeck("Alpha.pptx")
+        AddDeck("Beta.pptx")
+        AddDeck("Gamma.ppsx")
+        Run("-silent")
+        Assert.Equal(SlideCount("Alpha.pptx") + SlideCount("Beta.pptx") + SlideCount("Gamma.ppsx"), Open(Consolidated).Slides.Count)
+        Assert.Contains(vbTab & "Presentations are merged into presentation " & Folder & "\consolidated.pptx", Log())
+    End Sub
+
+    <Fact>
+    Sub LeavesOutOtherFilesAndReplacesTheOldTarget()
+        AddDeck("Alpha.pptx")
+        AddDeck("Gamma.ppsx", "GAMMA.PPSX")
+        AddDeck("Beta.pptx", "~$Alpha.pptx")
+        AddDeck("Beta.pptx", "Beta.pptm")
+        AddDeck("Beta.pptx", "consolidated.pptx")
+        Run("-silent")
+        Assert.Equal(SlideCount("Alpha.pptx") + SlideCount("Gamma.ppsx"), Open(Consolidated).Slides.Count)
+    End Sub
+
+    <Fact>
+    Sub SilentCountsAtAnEvenPositionInAnyCase()
+        AddDeck("Alpha.pptx")
+        AddDeck("Gamma.ppsx")
+        ' Not silent: the message box, which has no display here, takes the result; the progress
+        ' lines go to the log all the same.
+        Run("-x", "-silent")
+        Assert.Contains("Merge: ", Log())
+        Assert.DoesNotContain("Presentations are merged", Log())
+        Run("-x", "1", "-SILENT")
+        Assert.Contains(vbTab & "Presentations are merged into presentation ", Log())
+    End Sub
+
+    <Fact>
+    Sub PausesTheAddInWhileMerging()
+        ' Slides whose background picture is missing from the package cannot be pasted, so the merge
+        ' retries until it is stopped.
+        For Each name In {"a.pptx", "b.pptx"}
+            AddDeck("Beta.pptx", name)
+            Using zip As New IO.Compression.ZipArchive(IO.File.Open(IO.Path.Combine(Folder, name), IO.FileMode.Open), IO.Compression.ZipArchiveMode.Update)
+                zip.GetEntry("ppt/media/image1.png").Delete()
+            End Using
+        Next
+        Using merge = Start("-silent")
+            Dim blocked = False
+            For wait = 1 To 60
+                blocked = Registry() = "1"
+                If blocked Then Exit For
+                Threading.Thread.Sleep(500)
+            Next
+            merge.Kill()
+            Assert.True(blocked)
+        End Using
+
+        IO.File.Delete(IO.Path.Combine(Folder, "a.pptx"))
+        IO.File.Delete(IO.Path.Combine(Folder, "b.pptx"))
+        AddDeck("Alpha.pptx")
+        Run("-silent")
+        Assert.Equal("0", Registry())
+    End Sub
+
+    <Fact>
+    Sub LogsTheMergeAndDeletesOldLogs()
+        AddDeck("Alpha.pptx")
+        AddDeck("Gamma.ppsx")
+        Dim old = IO.Path.Combine(Folder, "Logfile " & Today.AddDays(-16).ToString("yyyyMMdd") & ".log")
+        Dim recent = IO.Path.Combine(Folder, "Logfile " & Today.AddDays(-15).ToString("yyyyMMdd") & ".log")
+        IO.File.WriteAllText(old, "")
+        IO.File.WriteAllText(recent, "")
+        Run("-silent")
+        Assert.Contains(vbTab & "Merge: ", Log())
+        Assert.False(IO.File.Exists(old))
+        Assert.True(IO.File.Exists(recent))
+    End Sub
+
+    <Fact>
+    Sub ReportsADeckThatCannotBeOpened()
+        AddDeck("Alpha.pptx")
+        IO.File.WriteAllText(IO.Path.Combine(Folder, "Broken.pptx"), "not a presentation")
+        Run("-silent")
+        Assert.Matches(vbTab & "Error: .*Broken\.pptx", Log())
+        Assert.Equal("0", Registry())
+    End Sub
+
+    Private Shared Function Sample(Name As String) As String
+        Return IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "samples", Name)
+    End Function
+
+    Private Sub AddDeck(Name As String, Optional CopyName As String = Nothing)
+        IO.File.Copy(Sample(Name), IO.Path.Combine(Folder, If(CopyName, Name)))
+    End Sub
+
+    Private ReadOnly Property Consolidated As String
+        Get
+            Return IO.Path.Combine(Folder, "consolidated.pptx")
+        End Get
+    End Property
+
+    Private Shared Function Open(FileName As String) As Presentation
+        Return New Application().Presentations.Open(FileName)
+    End Function
+
+    Private Shared Function SlideCount(Name As String) As Integer
+        Return Open(Sample(Name)).Slides.Count
+    End Function
+
+    Private Function Start(ParamArray Args As String()) As Process
+        Dim program = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ValneRio.exe")
+        Dim info As New ProcessStartInfo("mono", """" & program & """ " & String.Join(" ", Args)) With {
+            .UseShellExecute = False, .WorkingDirectory = Folder}
+        info.EnvironmentVariables("MONO_IOMAP") = "all"
+        info.EnvironmentVariables("HOME") = Home
+        info.EnvironmentVariables.Remove("DISPLAY")
+        Return Process.Start(info)
+    End Function
+
+    Private Sub Run(ParamArray Args As String())
+        Using merge = Start(Args)
+            Assert.True(merge.WaitForExit(120000))
+        End Using
+    End Sub
+
+    Private Function Log() As String
+        Dim file = IO.Path.Combine(Folder, "Logfile " & Today.ToString("yyyyMMdd") & ".log")
+        Return If(IO.File.Exists(file), IO.File.ReadAllText(file), "")
+    End Function
+
+    ''' <summary>
+    ''' The value that the program left in its registry, which Mono keeps under HOME.
+    ''' </summary>
+    Private Function Registry() As String
+        Dim file = IO.Path.Combine(Home, ".mono/registry/CurrentUser/software/valnerio/datapoint/values.xml")
+        Try
+            Return XDocument.Load(file)...<value>.First(Function(v) v.@name = "BlockDataPointProcessing").Value
+        Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is Xml.XmlException
+            Return Nothing
+        End Try
+    End Function
+End Class
