@@ -54,6 +54,18 @@ Public Class MergeTests
     End Sub
 
     <Fact>
+    Sub AppendedSlidesKeepTheirBackgrounds()
+        AddDeck("Beta.pptx", "a.pptx")
+        AddDeck("Beta.pptx", "b.pptx")
+        Run("-silent")
+        Dim merged = Open(Consolidated)
+        Dim looks = Enumerable.Range(1, merged.Slides.Count).Select(Function(i) Look(merged.Slides(i))).ToList()
+        Dim count = looks.Count \ 2
+        Assert.Equal({"solidFill", "gradFill", "pattFill", "blipFill", "master"}, looks.Take(count).Select(Function(l) l.Split(" "c)(0)))
+        Assert.Equal(looks.Take(count), looks.Skip(count))
+    End Sub
+
+    <Fact>
     Sub PausesTheAddInWhileMerging()
         ' Slides whose background picture is missing from the package cannot be pasted, so the merge
         ' retries until it is stopped.
@@ -157,5 +169,23 @@ Public Class MergeTests
         Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is Xml.XmlException
             Return Nothing
         End Try
+    End Function
+
+    ''' <summary>
+    ''' The slide's own background fill as text, its picture as the picture's bytes; "master" when
+    ''' the slide follows the master.
+    ''' </summary>
+    Private Shared Function Look(Slide As Slide) As String
+        Dim fill = Slide.Xml.Descendants.FirstOrDefault(Function(e) e.Name.LocalName = "bgPr")?.Elements.First
+        If fill Is Nothing Then Return "master"
+        Dim text = ""
+        For Each element In fill.DescendantsAndSelf
+            text &= " " & element.Name.LocalName
+            For Each attribute In element.Attributes.Where(Function(a) Not a.IsNamespaceDeclaration)
+                text &= " " & If(attribute.Name.LocalName = "embed",
+                    Convert.ToBase64String(Slide.Pres.Pkg.Bytes(Slide.Pres.Pkg.Target(Slide.Part, attribute.Value))), attribute.Value)
+            Next
+        Next
+        Return text.Trim
     End Function
 End Class
