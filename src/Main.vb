@@ -485,14 +485,14 @@ Friend Module Main
                         ' Uses the offset to find the pasted copy of this slide in the target.
                         With FirstPresentation.Slides(lngSlideOffset + tmpSlide.SlideIndex).Tags
                             .Delete(lstrname)
-                            .Add(lstrname, ht(ht(lstrvalue.ToString)))
+                            .Add(lstrname, ht(lstrvalue.ToString))
                         End With
 
                     End If
 
                     If Left(lstrname, Len("VALNERIO DATAPOINT SLIDEDATACONNECTION")) = "VALNERIO DATAPOINT SLIDEDATACONNECTION" AndAlso lstrname.Length > "VALNERIO DATAPOINT SLIDEDATACONNECTION".Length + 1 Then
                         Dim conId As Double = CInt(lstrname.Remove(0, Len("VALNERIO DATAPOINT SLIDEDATACONNECTION")))
-                        With tmpSlide
+                        With FirstPresentation.Slides(lngSlideOffset + tmpSlide.SlideIndex)
                             .Tags.Delete(lstrname)
                             .Tags.Add("VALNERIO DATAPOINT SLIDEDATACONNECTION " & ht(conId.ToString), lstrvalue)
                         End With
@@ -549,7 +549,7 @@ Friend Module Main
             Next
         End If
 
-        For n As Integer = 1 To sh.Tags.Count
+        For n As Integer = sh.Tags.Count To 1 Step -1
             Dim tagName As String = sh.Tags.Name(n)
             Dim TagValue As String = sh.Tags.Value(n)
             WriteDebugInfo("UpdateShape (0) = " & sh.Name & " - " & sh.Type.ToString & " - " & tagName & " - " & TagValue)

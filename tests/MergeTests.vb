@@ -7,6 +7,7 @@
 Public Class MergeTests
     Implements IDisposable
 
+    Const Prefix As String = "VALNERIO DATAPOINT "
     Private ReadOnly Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "valnerio-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly Home As String = Folder & "-home"
 
@@ -51,6 +52,37 @@ Public Class MergeTests
         Assert.DoesNotContain("Presentations are merged", Log())
         Run("-x", "1", "-SILENT")
         Assert.Contains(vbTab & "Presentations are merged into presentation ", Log())
+    End Sub
+
+    <Fact>
+    Sub CarriesTheConnectionsOverUnderNewIds()
+        AddDeck("Alpha.pptx", "a.pptx")
+        AddDeck("Alpha.pptx", "b.pptx")
+        Run("-silent")
+        Dim source = Open(Sample("Alpha.pptx")), merged = Open(Consolidated)
+        Dim before = Connections(source.Tags), after = Connections(merged.Tags)
+        Dim shift = Math.Max(1, before.Keys.Max())
+        For Each id In before.Keys
+            Dim old = before(id).Split(vbLf(0)), renumbered = after(id + shift).Split(vbLf(0))
+            Assert.Equal(CStr(id + shift), renumbered(0))
+            Dim changed = Enumerable.Range(1, old.Length - 1).Where(Function(f) old(f) <> renumbered(f)).ToList()
+            If old(2) = "1" Then
+                ' The kinds in the sample: 0 (text) takes its GUID in field 32, 4 (colour) in 33.
+                Assert.Equal({If(old(3) = "0", 32, 33)}, changed)
+                Assert.True(Guid.TryParse(renumbered(changed(0)), Nothing))
+            Else
+                Assert.Empty(changed)
+            End If
+        Next
+
+        Dim offset = source.Slides.Count
+        For i = 1 To offset
+            AssertRenumbered(source.Slides(i).Tags, merged.Slides(offset + i).Tags, shift)
+            Dim shapes = AllShapes(source.Slides(i)), pasted = AllShapes(merged.Slides(offset + i))
+            For s = 0 To shapes.Count - 1
+                AssertRenumbered(shapes(s).Tags, pasted(s).Tags, shift)
+            Next
+        Next
     End Sub
 
     <Fact>
@@ -169,6 +201,53 @@ Public Class MergeTests
         Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is Xml.XmlException
             Return Nothing
         End Try
+    End Function
+
+    Private Shared Function Connections(Tags As Tags) As Dictionary(Of Integer, String)
+        Dim found As New Dictionary(Of Integer, String)
+        For i = 1 To Tags.Count
+            If Tags.Name(i).StartsWith(Prefix & "DATACONNECTION ") Then found(CInt(Tags.Name(i).Substring(Prefix.Length + 15))) = Tags.Value(i)
+        Next
+        Return found
+    End Function
+
+    Private Shared Function TagValue(Tags As Tags, Name As String) As String
+        For i = 1 To Tags.Count
+            If Tags.Name(i) = Name Then Return Tags.Value(i)
+        Next
+        Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' The tags of a pasted slide or shape must be those of its source, with connection IDs shifted.
+    ''' </summary>
+    Private Shared Sub AssertRenumbered(Before As Tags, After As Tags, Shift As Integer)
+        Assert.Equal(Before.Count, After.Count)
+        For i = 1 To Before.Count
+            Dim name = Before.Name(i), value = Before.Value(i)
+            If name.StartsWith(Prefix & "SLIDEDATACONNECTION ") Then
+                name = Prefix & "SLIDEDATACONNECTION " & (CInt(name.Substring(Prefix.Length + 20)) + Shift)
+            ElseIf name.Contains("CONNECTIONID") Then
+                value = CStr(CInt(value) + Shift)
+            End If
+            Assert.Equal(value, TagValue(After, name))
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' The shapes of a slide, followed by those inside its groups.
+    ''' </summary>
+    Private Shared Function AllShapes(Slide As Slide) As List(Of Shape)
+        Dim all As New List(Of Shape)
+        For i = 1 To Slide.Shapes.Count
+            all.Add(Slide.Shapes(i))
+        Next
+        Dim n = 0
+        While n < all.Count
+            If all(n).Type = MsoShapeType.msoGroup Then all.AddRange(all(n).GroupItems)
+            n += 1
+        End While
+        Return all
     End Function
 
     ''' <summary>
