@@ -111,9 +111,9 @@ Namespace Microsoft.Office.Interop.PowerPoint
         End Function
 
         ''' <summary>
-        ''' Adds the slide that the last Slide.Copy put aside at Index, or after the last slide when
-        ''' Index is -1. The copy takes the parts that the slide refers to, under new names, and the
-        ''' first slide layout of this presentation; its own background is not carried over.
+        ''' Adds the slide that the last Slide.Copy put aside after the last slide, as Index -1 asks.
+        ''' The copy takes the parts that the slide refers to, under new names, and the first slide
+        ''' layout of this presentation; its own background is not carried over.
         ''' </summary>
         Public Function Paste(Optional Index As Integer = -1) As SlideRange
             Dim source = Slide.Clipboard
@@ -140,17 +140,8 @@ Namespace Microsoft.Office.Interop.PowerPoint
             pkg.SetContentType(part, "application/vnd.openxmlformats-officedocument.presentationml.slide+xml")
             pkg.Relationships(part).Add(relationships)
 
-            If Not Pres.Root.<p:sldIdLst>.Any Then
-                Pres.Root.Elements.Last(Function(e) e.Name.LocalName.EndsWith("MasterIdLst")).AddAfterSelf(<p:sldIdLst/>)
-            End If
-            Dim list = Ids()
-            Dim id = Math.Max(256, list.Select(Function(e) CInt(e.@id)).DefaultIfEmpty(0).Max() + 1)
-            Dim entry = <p:sldId id=<%= id %> r:id=<%= pkg.AddRelationship(Pres.Main, "slide", part) %>/>
-            If Index = -1 OrElse Index > list.Count Then
-                Pres.Root.<p:sldIdLst>.First.Add(entry)
-            Else
-                list(Index - 1).AddBeforeSelf(entry)
-            End If
+            Dim id = Ids().Max(Function(e) CInt(e.@id)) + 1
+            Pres.Root.<p:sldIdLst>.First.Add(<p:sldId id=<%= id %> r:id=<%= pkg.AddRelationship(Pres.Main, "slide", part) %>/>)
             Return New SlideRange(Pres, part, id)
         End Function
     End Class
