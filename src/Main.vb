@@ -66,8 +66,7 @@ Friend Module Main
     Sub BlockDataPointProcessing()
         On Error Resume Next
         If My.Computer.Registry.GetValue(ccBlockDataPointProcessing1, ccBlockDataPointProcessing2, Nothing) Is Nothing Then
-            My.Computer.Registry.CurrentUser.CreateSubKey(
-                "HKEY_CURRENT_USER\Software\ValneRio\DataPoint\BlockDataPointProcessing")
+            My.Computer.Registry.CurrentUser.CreateSubKey("Software\ValneRio\DataPoint").Close()
         End If
         My.Computer.Registry.SetValue(ccBlockDataPointProcessing1, ccBlockDataPointProcessing2, "1")
     End Sub
@@ -151,13 +150,9 @@ Friend Module Main
                 End If
             Next
         Catch ex As Exception
-            ' Errors are reported here and not rethrown, so the caller continues normally.
+            ' Errors are rethrown for Main to report, so no merge is reported after one.
             UnblockDataPointProcessing()
-            If parg_silent Then
-                WriteDebugInfo("Error: " & ex.Message)
-            Else
-                MsgBox("Error: " & ex.Message)
-            End If
+            Throw
         Finally
             ' The block flag is cleared on every exit path, whether or not an error occurred.
             UnblockDataPointProcessing()
