@@ -3,8 +3,8 @@ Imports Microsoft.Win32
 
 Friend Module Main
 
-    Const ccBlockDataPointProcessing1 As String = "HKEY_CURRENT_USER\Software\ValneRio\DataPoint"
-    Const ccBlockDataPointProcessing2 As String = "BlockDataPointProcessing"
+    Const ccDataPointKey As String = "HKEY_CURRENT_USER\Software\ValneRio\DataPoint"
+    Const ccBlockDataPointProcessing As String = "BlockDataPointProcessing"
 
     ''' <summary>
     ''' When set, results and errors go to the daily log file instead of a message box.
@@ -38,15 +38,15 @@ Friend Module Main
 
 
             ' Define the merged presentation
-            Dim targetProzess As String = IO.Directory.GetCurrentDirectory() + "\consolidated.pptx"
+            Dim targetFile As String = IO.Directory.GetCurrentDirectory() + "\consolidated.pptx"
 
             ' merge
-            MergeFolder(IO.Directory.GetCurrentDirectory(), targetProzess)
+            MergeFolder(IO.Directory.GetCurrentDirectory(), targetFile)
 
             If parg_silent Then
-                WriteDebugInfo("Presentations are merged into presentation " & targetProzess)
+                WriteDebugInfo("Presentations are merged into presentation " & targetFile)
             Else
-                MsgBox("Presentations are merged into presentation " & targetProzess)
+                MsgBox("Presentations are merged into presentation " & targetFile)
             End If
 
         Catch ex As Exception
@@ -65,55 +65,53 @@ Friend Module Main
     ''' </summary>
     Sub BlockDataPointProcessing()
         On Error Resume Next
-        If My.Computer.Registry.GetValue(ccBlockDataPointProcessing1, ccBlockDataPointProcessing2, Nothing) Is Nothing Then
+        If My.Computer.Registry.GetValue(ccDataPointKey, ccBlockDataPointProcessing, Nothing) Is Nothing Then
             My.Computer.Registry.CurrentUser.CreateSubKey("Software\ValneRio\DataPoint").Close()
         End If
-        My.Computer.Registry.SetValue(ccBlockDataPointProcessing1, ccBlockDataPointProcessing2, "1")
+        My.Computer.Registry.SetValue(ccDataPointKey, ccBlockDataPointProcessing, "1")
     End Sub
     ''' <summary>
     ''' Resets the value to "0"; errors are ignored.
     ''' </summary>
     Sub UnblockDataPointProcessing()
         On Error Resume Next
-        My.Computer.Registry.SetValue(ccBlockDataPointProcessing1, ccBlockDataPointProcessing2, "0")
+        My.Computer.Registry.SetValue(ccDataPointKey, ccBlockDataPointProcessing, "0")
     End Sub
 
     ''' <summary>
     ''' The caller passes the current directory, so the output file sits inside the folder being
     ''' merged.
     ''' </summary>
-    Sub MergeFolder(folder As String, ppt As String)
+    Sub MergeFolder(folder As String, targetFile As String)
         Try
             BlockDataPointProcessing()
             ' An old target is removed first so that the first source file can be saved under its
             ' name.
-            If System.IO.File.Exists(ppt) Then
-                IO.File.Delete(ppt)
+            If System.IO.File.Exists(targetFile) Then
+                IO.File.Delete(targetFile)
             End If
 
             Dim firstFile As Boolean = True
-            Dim sourcefile As String
             ' GetFiles does not guarantee an order, so the slide order of the result follows
             ' whatever order the file system returns.
-            For Each ppt1 As String In IO.Directory.GetFiles(folder)
+            For Each sourceFile As String In IO.Directory.GetFiles(folder)
                 ' Skips the target itself, case-insensitively, so it is never merged into itself.
-                If ppt1.ToLower <> ppt.ToLower Then
+                If sourceFile.ToLower <> targetFile.ToLower Then
                     ' Skips Office lock files, whose names start with "~".
-                    If Not IO.Path.GetFileName(ppt1).StartsWith("~") Then
+                    If Not IO.Path.GetFileName(sourceFile).StartsWith("~") Then
                         ' Only these four extensions are merged; any other file in the folder is
                         ' ignored.
-                        If ppt1.ToLower.EndsWith(".ppt") Or ppt1.ToLower.EndsWith(".pptx") Or ppt1.ToLower.EndsWith(".pps") Or ppt1.ToLower.EndsWith(".ppsx") Then
+                        If sourceFile.ToLower.EndsWith(".ppt") Or sourceFile.ToLower.EndsWith(".pptx") Or sourceFile.ToLower.EndsWith(".pps") Or sourceFile.ToLower.EndsWith(".ppsx") Then
                             If firstFile Then
-                                sourcefile = ppt1
                                 ' The first file is not appended but saved under the target name,
                                 ' so it becomes the base that later files are added to.
                                 Dim tmpPowerPointApplication As PowerPoint.Application = New PowerPoint.Application()
-                                Dim strfirstpresentation As PowerPoint.Presentation = tmpPowerPointApplication.Presentations.Open(sourcefile, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoFalse)
-                                strfirstpresentation.SaveAs(ppt)
+                                Dim firstPresentation As PowerPoint.Presentation = tmpPowerPointApplication.Presentations.Open(sourceFile, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoFalse)
+                                firstPresentation.SaveAs(targetFile)
 
-                                strfirstpresentation.Close()
+                                firstPresentation.Close()
                                 Try
-                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(strfirstpresentation)
+                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(firstPresentation)
                                 Catch ex As System.Exception
                                 End Try
 
@@ -133,7 +131,7 @@ Friend Module Main
 
                                 Dim n As Integer
                                 Try
-                                    n = System.Runtime.InteropServices.Marshal.FinalReleaseComObject(strfirstpresentation)
+                                    n = System.Runtime.InteropServices.Marshal.FinalReleaseComObject(firstPresentation)
                                 Catch ex As System.Exception
                                 End Try
                                 Try
@@ -143,7 +141,7 @@ Friend Module Main
 
                                 firstFile = False
                             Else
-                                Merge(ppt, ppt1)
+                                Merge(targetFile, sourceFile)
                             End If
                         End If
                     End If
@@ -292,7 +290,7 @@ Friend Module Main
             With slideRange
                 .Design = objSlide.Design
                 .ColorScheme = objSlide.ColorScheme
-                Dim bolFollowMasterBackground As Boolean
+                Dim bolDisplayMasterShapes As Boolean
                 ' Only slides with their own background get the fill copied; the rest follow the
                 ' master of the copied design.
                 If objSlide.FollowMasterBackground = False Then
@@ -319,9 +317,7 @@ Friend Module Main
                             ' alone. The shapes are shown again afterwards.
                             With objSlide
                                 If .Shapes.Count > 0 Then .Shapes.Range.Visible = False
-                                ' bolFollowMasterBackground holds the previous DisplayMasterShapes
-                                ' value here.
-                                bolFollowMasterBackground = .DisplayMasterShapes
+                                bolDisplayMasterShapes = .DisplayMasterShapes
                                 .DisplayMasterShapes = False
                                 .Export(SecondPresentation.Path & .SlideID & ".png", "PNG")
                             End With
@@ -330,7 +326,7 @@ Friend Module Main
                             ' straight after.
                             Kill(SecondPresentation.Path & objSlide.SlideID & ".png")
                             With objSlide
-                                .DisplayMasterShapes = bolFollowMasterBackground
+                                .DisplayMasterShapes = bolDisplayMasterShapes
                                 If .Shapes.Count > 0 Then .Shapes.Range.Visible = True
                             End With
                         Case Microsoft.Office.Core.MsoFillType.msoFillPatterned
@@ -630,18 +626,18 @@ Friend Module Main
             ' once a day delete log files older than the threshold
             If dtTomorrow < Now() Then
                 dtTomorrow = Now.AddDays(1)
-                Dim dtTreshold As Date = Now.AddDays(-_logdeletethreshold),
+                Dim dtThreshold As Date = Now.AddDays(-_logdeletethreshold),
                     stroldestfile As String, intcounter As Integer
 
                 ' Names are compared as text. The zero-padded year, month and day make text order
                 ' match date order, so only files dated before the threshold day are deleted.
-                stroldestfile = LogfileName & CStr(dtTreshold.Year) & Format(dtTreshold.Month, "00") & Format(dtTreshold.Day, "00")
+                stroldestfile = LogfileName & CStr(dtThreshold.Year) & Format(dtThreshold.Month, "00") & Format(dtThreshold.Day, "00")
                 stroldestfile = stroldestfile.ToLower
-                For Each folder As Object In IO.Directory.GetFiles(LogFolder)
-                    Dim strLogFileCheck As String = IO.Path.GetFileNameWithoutExtension(folder.ToString.ToLower)
+                For Each strFile As String In IO.Directory.GetFiles(LogFolder)
+                    Dim strLogFileCheck As String = IO.Path.GetFileNameWithoutExtension(strFile.ToLower)
                     If strLogFileCheck.StartsWith(LogfileName.ToLower) _
                         AndAlso strLogFileCheck < stroldestfile Then
-                        IO.File.Delete(folder)
+                        IO.File.Delete(strFile)
                     End If
                 Next
             End If
