@@ -233,10 +233,9 @@ Friend Module Main
     Private Sub CopyPresentationInfo(ByRef FirstPresentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByRef SecondPresentation As Microsoft.Office.Interop.PowerPoint.Presentation)
         Dim lngSlideOffset As Integer
 
-        Dim key, lstrname, lstrvalue As String
+        Dim lstrname, lstrvalue As String
 
         Dim p As Integer
-        Dim lngTmp As Integer
         Dim newValue As String
         Dim i As Integer
         Dim ht As Hashtable
@@ -275,7 +274,6 @@ Friend Module Main
             ' second with no limit, so a paste that never succeeds holds the merge here.
             While bolCopyPaste
                 Try
-                    Dim lngTempTry As Integer = 1
                     objSlide.Copy()
                     ' Index -1 pastes after the last slide.
                     slideRange = FirstPresentation.Slides.Paste(-1)
@@ -517,7 +515,6 @@ Friend Module Main
                 ' Only pasted slides are rewritten; slides already in the target keep their IDs.
                 If slide.SlideIndex > lngSlideOffset Then
                     Dim pos As Integer
-                    Dim connectionID As Integer
                     For pos = slide.Shapes.Count To 1 Step -1
                         Dim sh As Microsoft.Office.Interop.PowerPoint.Shape = slide.Shapes(pos)
                         WriteDebugInfo("Connectioninfo (3) = " & sh.Name & " - " & sh.Type.ToString & " - " & sh.Tags.Count)
@@ -564,8 +561,6 @@ Friend Module Main
     Private Sub WriteDebugInfo(ByVal s As String)
         While True
             Try
-
-                Dim ccFileName As String = IO.Directory.GetCurrentDirectory.ToString()
                 LogMessageToFile(s)
                 Exit While
             Catch ex As Exception
@@ -627,7 +622,7 @@ Friend Module Main
             If dtTomorrow < Now() Then
                 dtTomorrow = Now.AddDays(1)
                 Dim dtThreshold As Date = Now.AddDays(-_logdeletethreshold),
-                    stroldestfile As String, intcounter As Integer
+                    stroldestfile As String
 
                 ' Names are compared as text. The zero-padded year, month and day make text order
                 ' match date order, so only files dated before the threshold day are deleted.
