@@ -302,7 +302,7 @@ Friend Module Main
                         Case Microsoft.Office.Core.MsoFillType.msoFillTextured
                             Select Case objSlide.Background.Fill.TextureType
                                 Case Microsoft.Office.Core.MsoTextureType.msoTexturePreset
-                                    .Background.Fill.PresetTextured(CType(objSlide.Background.Fill.PresetTexture, Microsoft.Office.Core.MsoPresetTexture))
+                                    .Background.Fill.PresetTextured(objSlide.Background.Fill.PresetTexture)
                                 Case Microsoft.Office.Core.MsoTextureType.msoTextureUserDefined
                             End Select
                         Case Microsoft.Office.Core.MsoFillType.msoFillSolid
@@ -328,15 +328,15 @@ Friend Module Main
                                 If .Shapes.Count > 0 Then .Shapes.Range.Visible = True
                             End With
                         Case Microsoft.Office.Core.MsoFillType.msoFillPatterned
-                            .Background.Fill.Patterned(CType(objSlide.Background.Fill.Pattern, Microsoft.Office.Core.MsoPatternType))
+                            .Background.Fill.Patterned(objSlide.Background.Fill.Pattern)
                         Case Microsoft.Office.Core.MsoFillType.msoFillGradient
                             Select Case objSlide.Background.Fill.GradientColorType
                                 Case Microsoft.Office.Core.MsoGradientColorType.msoGradientTwoColors
-                                    .Background.Fill.TwoColorGradient(CType(objSlide.Background.Fill.GradientStyle, Microsoft.Office.Core.MsoGradientStyle), CType(objSlide.Background.Fill.GradientVariant, Integer))
+                                    .Background.Fill.TwoColorGradient(objSlide.Background.Fill.GradientStyle, objSlide.Background.Fill.GradientVariant)
                                 Case Microsoft.Office.Core.MsoGradientColorType.msoGradientPresetColors
-                                    .Background.Fill.PresetGradient(CType(objSlide.Background.Fill.GradientStyle, Microsoft.Office.Core.MsoGradientStyle), CType(objSlide.Background.Fill.GradientVariant, Integer), CType(objSlide.Background.Fill.PresetGradientType, Microsoft.Office.Core.MsoPresetGradientType))
+                                    .Background.Fill.PresetGradient(objSlide.Background.Fill.GradientStyle, objSlide.Background.Fill.GradientVariant, objSlide.Background.Fill.PresetGradientType)
                                 Case Microsoft.Office.Core.MsoGradientColorType.msoGradientOneColor
-                                    .Background.Fill.OneColorGradient(CType(objSlide.Background.Fill.GradientStyle, Microsoft.Office.Core.MsoGradientStyle), CType(objSlide.Background.Fill.GradientVariant, Integer), CType(objSlide.Background.Fill.GradientDegree, Single))
+                                    .Background.Fill.OneColorGradient(objSlide.Background.Fill.GradientStyle, objSlide.Background.Fill.GradientVariant, objSlide.Background.Fill.GradientDegree)
                             End Select
                         Case Microsoft.Office.Core.MsoFillType.msoFillBackground
                     End Select
@@ -474,7 +474,7 @@ Friend Module Main
                         ' Uses the offset to find the pasted copy of this slide in the target.
                         With FirstPresentation.Slides(lngSlideOffset + tmpSlide.SlideIndex).Tags
                             .Delete(lstrname)
-                            .Add(lstrname, ht(lstrvalue.ToString))
+                            .Add(lstrname, ht(lstrvalue))
                         End With
 
                     End If
